@@ -111,6 +111,9 @@ Public Class ClsEnvio
             m_SenhaCertificado = "<CERTIFICATE_PASSWORD>"
             m_EnderecoWebService = "https://servicos.portaldasfinancas.gov.pt:401/sgdtws/documentosTransporte"
         End If
+        ' ServidorWebServiceAT, when set, names the host that stands in the address's place.
+        Dim sServidor As String = System.Configuration.ConfigurationManager.AppSettings("ServidorWebServiceAT")
+        If sServidor <> "" Then m_EnderecoWebService = m_EnderecoWebService.Replace("servicos.portaldasfinancas.gov.pt", sServidor)
         m_FileResposta = Application.StartupPath & "\R" & m_DocID.ToString & ".xml"
         m_FileEnvio = Application.StartupPath & "\S" & m_DocID.ToString & ".xml"
         m_ConnectString = sConnection
@@ -141,7 +144,7 @@ Public Class ClsEnvio
             Dim request As HttpWebRequest = HttpWebRequest.Create(m_EnderecoWebService)
             request.Headers.Add("SOAPAction", sSoapAction)
 
-            Certificate.Import(m_CaminhoCertificado,
+            Certificate = New X509Certificate2(m_CaminhoCertificado,
                     m_SenhaCertificado,
                     X509KeyStorageFlags.DefaultKeySet)
 
@@ -724,8 +727,7 @@ Public Class ClsEnvio
             Dim dataCriacao As String = DateTime.UtcNow.ToString("s") & "Z"
 
             ' ** Carregar o certificado ***
-            Dim certificadoAT As New X509Certificate2()
-            certificadoAT.Import(CaminhoChavePublicaATCertificado)
+            Dim certificadoAT As New X509Certificate2(CaminhoChavePublicaATCertificado)
 
             ' ** Componentes da chave pública de cifra do serviço SOAP
             Dim rsaKey As String = certificadoAT.PublicKey.Key.ToXmlString(includePrivateParameters:=False)
@@ -953,7 +955,7 @@ Public Class ClsEnvio
                         End Try
 
                         nPasso = 6
-                        MostraResposta(m_FileResposta)
+                        If Not m_ErroGrave Then MostraResposta(m_FileResposta)
 
                     Catch ex As Exception
                         If Not m_ErroGrave Then
@@ -966,7 +968,7 @@ Public Class ClsEnvio
                 End If
             End If
 
-            If m_ErroGrave Then m_ReturnCode = m_ErroPos.ToString
+            If m_ErroGrave Or m_ErroNoDocumento Then m_ReturnCode = m_ErroPos.ToString
 
             nPos = Val(m_ReturnCode)
 
