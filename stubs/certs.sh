@@ -13,7 +13,8 @@ novo() { openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=$2" $3 
 if [ ! -f prod.crt ]; then
   novo at "AT stand-in"
   openssl x509 -in at.crt -outform der -out ChaveCifraPublicaAT2027.cer
-  novo localhost localhost "-addext subjectAltName=DNS:localhost"
+  # A subject of its own: Mono's store files a certificate under its subject's hash.
+  novo localhost "localhost/O=EnvioGT stand-in $(date +%s%N)" "-addext subjectAltName=DNS:localhost"
   novo test "999999990 test"
   openssl pkcs12 -export -legacy -in test.crt -inkey test.key -out TesteWebServices.pfx -passout "pass:<TEST_CERTIFICATE_PASSWORD>"
   novo prod "999999990"
