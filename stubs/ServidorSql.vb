@@ -88,8 +88,6 @@ Public Class ServidorSql
                             Executar(Ligacao, Encoding.Unicode.GetString(Msg, Inicio, Msg.Length - Inicio), New List(Of SqliteParameter), w, False)
                         Case &H3
                             Rpc(Ligacao, Msg, w)
-                        Case &H6 ' attention
-                            Fim(w, DONE, &H20, 0, 0)
                         Case Else
                             Continuar = False
                     End Select
