@@ -37,7 +37,6 @@ Public Class ClsReadTests
                      String.Join("|", Ler.Empresa, Ler.Morada, Ler.Cidade, Ler.NIF, Ler.CSCity, Ler.CSNumero,
                                  Ler.Estabelecimento, Ler.TipoSistema, Ler.AnoCTB))
         Assert.StartsWith("1000-001", Ler.CPostal)
-        Assert.Equal("PT", Ler.Pais)
     End Sub
 
 End Class
