@@ -131,7 +131,7 @@ Public Class ClsRead
     Public Function ReadFile() As Boolean
         Dim ftext As String = ""
 
-        Dim Filtr As FileStream
+        Dim Filtr As FileStream = Nothing
         Dim Rd As StreamReader
         Dim bExec As Boolean
 
@@ -155,13 +155,13 @@ Public Class ClsRead
                 ftext = Rd.ReadLine()
                 ' Layout: a two-character code, '=' at index 2, a 10-character security code at
                 ' 3–12, then the content from index 14. Index 13 is skipped. Lines without '=' at
-                ' index 2 are ignored.
-                If ftext.Substring(2, 1) = "=" Then
+                ' index 2, blank or short ones among them, are ignored.
+                If Mid(ftext, 3, 1) = "=" Then
 
                     Linha = ftext.Substring(0, 2)
 
-                    Dim iCodSeg As String = ftext.Substring(3, 10)
-                    Conteudo = ftext.Substring(14)
+                    Dim iCodSeg As String = Mid(ftext, 4, 10)
+                    Conteudo = Mid(ftext, 15)
 
                     cFile.DoEncrypta(Conteudo, m_Code)
 
@@ -188,10 +188,12 @@ Public Class ClsRead
                                 m_CSNumero = Conteudo.Trim
                             Case "08"  'Tipo Sistema
                                 ' The first character is the system type and the rest is the
-                                ' establishment, so "2Loja" gives 2 and "Loja".
-                                Conteudo += "                         "
-                                m_Estabelecimento = Conteudo.Trim.Substring(1)
-                                m_TipoSistema = Conteudo.Trim.Substring(0, 1)
+                                ' establishment, so "2Loja" gives 2 and "Loja". Empty content keeps both.
+                                If Conteudo.Trim.Length > 0 Then
+                                    Conteudo += "                         "
+                                    m_Estabelecimento = Conteudo.Trim.Substring(1)
+                                    m_TipoSistema = Conteudo.Trim.Substring(0, 1)
+                                End If
                             Case "99"  'AnoSemCTB
                                 m_AnoCTB = Conteudo.Trim
                         End Select
@@ -203,13 +205,14 @@ Public Class ClsRead
                 End If
 
             End While
-            Filtr.Close()
 
         Catch ex As IOException
 
             m_Mensagem = "ERRO AO ABRIR SAFTv4.txt >" & ex.Message
             bExec = False
 
+        Finally
+            If Filtr IsNot Nothing Then Filtr.Close()
         End Try
 
         ReadFile = bExec

@@ -29,7 +29,7 @@ Public Class ClsReadTests
     Public Sub SempreAceitaCadaLinhaEPassaAsOutras()
         Dim Ler As New ClsRead(PastaCom("01=0000000000 Empresa Lda", "02=0000000000 Rua Direita 1",
                                         "03=0000000000 Lisboa", "04=0000000000 1000-001", "05=0000000000 999999990",
-                                        "06=0000000000 Porto", "07=0000000000 123", "linha sem igual na posição 2",
+                                        "06=0000000000 Porto", "07=0000000000 123", "linha sem igual na posição 2", "", "x",
                                         "08=0000000000 2Loja", "42=0000000000 desconhecido", "99=0000000000 2024"), "chave")
         Ler.Sempre = True
         Assert.True(Ler.ReadFile())
