@@ -1029,6 +1029,8 @@ Public Class ClsEnvio
         Catch ex As Exception
             m_ErroGrave = True
             m_MensagemErro = "ROTINA DE ENVIO DE DADOS:" & ex.Message
+        Finally
+            If m_Conn IsNot Nothing Then m_Conn.Close()
         End Try
 
         Return Not m_ErroGrave

@@ -67,6 +67,20 @@ Public Class EnvioTests
         Next
     End Sub
 
+    ' In-process, without the AT key beside the runner: each send records -106, through a pool of one connection.
+    <Fact>
+    Public Sub CadaEnvioDevolveALigacao()
+        P.Documento(60)
+        Dim sLigacao = "Server=127.0.0.1;Database=Gestao;User Id=envio;Password=segredo;Max Pool Size=1;Connect Timeout=3"
+        Dim Primeiro As New ClsEnvio(sLigacao, "999999990", 1, 60, "1", "senhaws", "UTIL", True)
+        Dim Segundo As New ClsEnvio(sLigacao, "999999990", 1, 60, "1", "senhaws", "UTIL", True)
+        Primeiro.EnviarDados()
+        Segundo.EnviarDados()
+        Assert.StartsWith("TESTE DE ENVIO:FALHA NA ENCRIPTAÇÃO", Segundo.Mensagem)
+        Assert.Equal("3|-106", P.Sql("SELECT Reenvio, Resposta FROM DocumentoEnvio WHERE IdDocumento = @p0", 60))
+        GC.KeepAlive(Primeiro)
+    End Sub
+
     <Fact>
     Public Sub ErrosDaWebFicamRegistados()
         P.Documento(50)
