@@ -225,6 +225,7 @@ Public Class ClsEnvio
         Dim sTexto As String = ""
         Dim sTextoLn As String = ""
         Dim nL As Integer = 0
+        Dim mDtrL As SqlDataReader = Nothing
 
         m_ErroGrave = False
         m_ErroNoDocumento = False
@@ -248,7 +249,6 @@ Public Class ClsEnvio
             ' Começar a ler o documento pelas linhas
             '
             Dim mCmdL As SqlCommand = m_Conn.CreateCommand
-            Dim mDtrL As SqlDataReader
 
             '' ** CONFIGURAR E OBTER OS DADOS ****************
             sSQL = "SELECT IdlinhaDoc AS IdLinha, IdProduto, DesProduto As Descritivo " &
@@ -630,6 +630,7 @@ Public Class ClsEnvio
 
 
         Catch ex As Exception
+            If mDtrL IsNot Nothing Then mDtrL.Close()
             m_ErroGrave = True
             m_ErroPos = -104
             m_MensagemErro = "CONSTRUÇÃO DA MENSAGEM A ENVIAR:" & ex.Message
