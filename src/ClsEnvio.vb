@@ -816,7 +816,6 @@ Public Class ClsEnvio
                 End If
 
             End While
-            xmlreader.Close()
 
         Catch ex As XmlException
             m_MensagemErro = "XML RESPOSTA: " & ex.Message & vbCrLf & m_XMLResp
@@ -826,6 +825,8 @@ Public Class ClsEnvio
             m_MensagemErro = "LER RESPOSTA: " & ex.Message & vbCrLf & m_XMLResp
             m_ErroGrave = True
             m_ErroPos = -121
+        Finally
+            xmlreader.Close()
         End Try
 
     End Sub
