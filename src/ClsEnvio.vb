@@ -65,7 +65,7 @@ Public Class ClsEnvio
         End Get
     End Property
 
-    Public ReadOnly Property MXLMsg As String
+    Public ReadOnly Property XMLMsg As String
         Get
             Return m_XMLMsg
         End Get
