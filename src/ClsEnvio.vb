@@ -267,9 +267,9 @@ Public Class ClsEnvio
 
             Do While mDtrL.Read
                 ' *** VERIFICAR SE UM CODIGO INVALIDO PARA MAIS DE UMA LINHA
-                nTempID = Trim("" & mDtrL.GetValue(CInt("" & mDtrL.GetOrdinal("IdLinha"))))
-                nXId = Trim("" & mDtrL.GetValue(CInt("" & mDtrL.GetOrdinal("IdProduto"))))
-                sTextoLn = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("Descritivo"))))
+                nTempID = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("IdLinha")))
+                nXId = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("IdProduto")))
+                sTextoLn = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Descritivo")))
                 If nXId = 0 And sTextoLn.Trim.Length > 0 And nLastID > 0 Then
                     If nLastID > 0 Then sTexto = sTexto & IIf(Len(sTexto) > 0, vbCrLf, "") & sTextoLn
                 Else
@@ -442,8 +442,8 @@ Public Class ClsEnvio
                         End If
 
                         ' *** CLIENTE
-                        sCliente = CVStringXML(Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoradaCliente")))))
-                        sMorada = CVStringXML(Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalCliente")))))
+                        sCliente = CVStringXML(Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente"))))
+                        sMorada = CVStringXML(Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente"))))
                         sLocal = CVStringXML(sMorada.Substring(8).Trim())
                         sMorada = sMorada.Substring(0, 8).Trim()
 
@@ -457,31 +457,31 @@ Public Class ClsEnvio
                         ' *** LOCAL DO CLIENTE
 
 
-                        sTemp = CVStringXML(Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("NomeCliente")))))
+                        sTemp = CVStringXML(Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("NomeCliente"))))
                         XmlStringBuild.Append("<CustomerName>" & sTemp & "</CustomerName>")
 
                         ' *** **** <AddressTo>
                         If sTipoDoc <> "GD" Then
-                            sTemp = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("LocalDescarga"))))
-                            sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoraDescarga"))))
-                            sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalDescarga"))))
-                            sLocal = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("LocalidadeDescarga"))))
+                            sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalDescarga")))
+                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraDescarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalDescarga")))
+                            sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeDescarga")))
                             If sCliente.Trim.Length = 0 Then
-                                sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoradaCliente"))))
-                                sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalCliente"))))
+                                sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente")))
+                                sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente")))
                                 sLocal = sMorada.Substring(8).Trim()
                                 sMorada = sMorada.Substring(0, 8).Trim()
                             End If
                         Else
-                            sTemp = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("LocalDescarga"))))
-                            sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoraDescarga"))))
-                            sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalDescarga"))))
-                            sLocal = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("LocalidadeDescarga"))))
+                            sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalDescarga")))
+                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraDescarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalDescarga")))
+                            sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeDescarga")))
                             If sCliente.Length = 0 Then
-                                DocEnviado = Trim("" & mDtrL.GetValue(CInt("" & mDtrL.GetOrdinal("ArmazemID"))))
+                                DocEnviado = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("ArmazemID")))
                                 If DocEnviado > 0 Then
-                                    sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoraArmazem"))))
-                                    sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalArmazem"))))
+                                    sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraArmazem")))
+                                    sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalArmazem")))
                                 Else
                                     sCliente = sEmpresaMorada
                                     sMorada = sEmpresaCpostal & " " & sEmpresaLocal
@@ -499,15 +499,15 @@ Public Class ClsEnvio
 
                         ' *** <AddressFrom> caso seja diferente de Address To
                         If sTipoDoc <> "GD" Then
-                            sTemp = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("Localcarga"))))
-                            sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("Moracarga"))))
-                            sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalCarga"))))
-                            sLocal = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("LocalidadeCarga"))))
+                            sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Localcarga")))
+                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Moracarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCarga")))
+                            sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeCarga")))
                             If sCliente.Length = 0 Then
-                                DocEnviado = Trim("" & mDtrL.GetValue(CInt("" & mDtrL.GetOrdinal("ArmazemID"))))
+                                DocEnviado = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("ArmazemID")))
                                 If DocEnviado > 0 Then
-                                    sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoraArmazem"))))
-                                    sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalArmazem"))))
+                                    sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraArmazem")))
+                                    sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalArmazem")))
                                 Else
                                     sCliente = sEmpresaMorada
                                     sMorada = sEmpresaCpostal & " " & sEmpresaLocal
@@ -516,13 +516,13 @@ Public Class ClsEnvio
                                 sMorada = sMorada.Substring(0, 8).Trim()
                             End If
                         Else
-                            sTemp = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("Localcarga"))))
-                            sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoraCarga"))))
-                            sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalCarga"))))
-                            sLocal = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("LocalidadeCarga"))))
+                            sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Localcarga")))
+                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraCarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCarga")))
+                            sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeCarga")))
                             If sCliente.Trim.Length = 0 Then
-                                sCliente = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("MoradaCliente"))))
-                                sMorada = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("CPostalCliente"))))
+                                sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente")))
+                                sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente")))
                                 sLocal = sMorada.Substring(8).Trim()
                                 sMorada = sMorada.Substring(0, 8).Trim()
                             End If
@@ -535,7 +535,7 @@ Public Class ClsEnvio
                         XmlStringBuild.Append("</AddressFrom>")
 
                         '              <MovementStartTime>2022-02-07T10:00:00</MovementStartTime>
-                        sTemp = Trim("" & mDtrL.GetString(CInt("" & mDtrL.GetOrdinal("Datacarga"))))
+                        sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Datacarga")))
                         sTemp = sTemp & "T" & Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("HoraCarga"))) & ":00"
                         XmlStringBuild.Append("<MovementStartTime>" & sTemp & "</MovementStartTime>")
 
