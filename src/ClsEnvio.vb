@@ -29,8 +29,6 @@ Public Class ClsEnvio
 
     Private Const SOAP_ACTION = "https://servicos.portaldasfinancas.gov.pt/sgdtws/documentosTransporte/"
 
-    Private ReadOnly sSoapAction = SOAP_ACTION
-
     Private m_ConnectString As String
     Private m_Conn As SqlConnection
     Private m_ErroGrave As Boolean
@@ -127,22 +125,20 @@ Public Class ClsEnvio
 
         Dim MsgResp As String = "Error"
 
-        Dim Certificate As X509Certificate2 = New X509Certificate2()
+        Dim Certificate As X509Certificate2
         Dim ResponseStream As Stream
 
         Dim xmlmessage As String
-        Dim xmlstring As String
         Dim content As Byte()
         Dim reader As StreamReader
         Dim response As HttpWebResponse
         Dim ex As WebException, e As Exception
 
-        xmlstring = lcXML
-        content = System.Text.Encoding.UTF8.GetBytes(xmlstring)
+        content = System.Text.Encoding.UTF8.GetBytes(lcXML)
 
         Try
             Dim request As HttpWebRequest = HttpWebRequest.Create(m_EnderecoWebService)
-            request.Headers.Add("SOAPAction", sSoapAction)
+            request.Headers.Add("SOAPAction", SOAP_ACTION)
 
             Certificate = New X509Certificate2(m_CaminhoCertificado,
                     m_SenhaCertificado,
@@ -232,7 +228,7 @@ Public Class ClsEnvio
 
         Try
             ' *** ENVELOPE SOAP ***
-            XmlStringBuild.Append("<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:doc=""" + sSoapAction + Chr(34) + ">")
+            XmlStringBuild.Append("<s:Envelope xmlns:s=""http://schemas.xmlsoap.org/soap/envelope/"" xmlns:doc=""" + SOAP_ACTION + Chr(34) + ">")
             XmlStringBuild.Append("<s:Header>")
             XmlStringBuild.Append("<wss:Security xmlns:wss=""http://schemas.xmlsoap.org/ws/2002/12/secext"">")
             XmlStringBuild.Append("<wss:UsernameToken>")
@@ -659,7 +655,7 @@ Public Class ClsEnvio
             Dim dt As System.DateTime = System.DateTime.UtcNow
             Dim dataCriacao As String = dt.ToString("yyyy-MM-ddTHH:mm:ss.ff") & "Z"
 
-            Dim rm As Object = New RijndaelManaged()
+            Dim rm As New RijndaelManaged()
 
             ' ** Gerar uma chave simétrica para ser usada com algoritmo AES
             rm.GenerateKey()
@@ -702,7 +698,7 @@ Public Class ClsEnvio
             ' *** Cifrar o segredo para a AT. O segredo será a chave de cifra anterior
             ' *** O utilizador só pode enviar o Username/Password depois de receber
             ' *** uma resposta com sucesso do serviço SOAP ***
-            Dim rsa As Object = New RSACryptoServiceProvider()
+            Dim rsa As New RSACryptoServiceProvider()
             rsa.FromXmlString(rsaKey)
             Dim chaveSimetricaCifrada() As Byte = rsa.Encrypt(simAlg.Key, False)
 
