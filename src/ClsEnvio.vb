@@ -32,7 +32,7 @@ Public Class ClsEnvio
     Private m_ConnectString As String
     Private m_Conn As SqlConnection
     Private m_ErroGrave As Boolean
-    Private m_ErroPos As Integer
+    Private m_ErroNumero As Integer
 
     Private m_ErroNoDocumento As Boolean
 
@@ -82,7 +82,7 @@ Public Class ClsEnvio
     End Property
     Public ReadOnly Property ErroNumero As Integer
         Get
-            Return m_ErroPos
+            Return m_ErroNumero
         End Get
     End Property
     Public ReadOnly Property ErroGrave As Boolean
@@ -170,19 +170,19 @@ Public Class ClsEnvio
         Catch ex
             m_ErroGrave = True
             If ex.Status = WebExceptionStatus.ProtocolError Then
-                m_ErroPos = -101
+                m_ErroNumero = -101
                 m_MensagemErro = "PROTOCOLO WEB: " & ex.Message & vbCrLf & ex.Status.ToString & vbCrLf & ex.Response.ToString
                 reader = New StreamReader(ex.Response.GetResponseStream())
                 MsgResp = reader.ReadToEnd()
                 m_MensagemErro = m_MensagemErro & vbCrLf & MsgResp
             Else
-                m_ErroPos = -102
+                m_ErroNumero = -102
                 m_MensagemErro = "ENVIO WEB: " & ex.Message & vbCrLf & ex.Status.ToString & vbCrLf & If(ex.InnerException IsNot Nothing, ex.InnerException.Message, "")
                 MsgResp = m_MensagemErro
             End If
         Catch e
             m_ErroGrave = True
-            m_ErroPos = -103
+            m_ErroNumero = -103
             m_MensagemErro = "ENVIO DA MENSAGEM: " & e.Message
             MsgResp = e.Message
         End Try
@@ -195,14 +195,14 @@ Public Class ClsEnvio
         Dim XmlStringBuild As New StringBuilder()
 
         Dim sTemp As String = ""
-        Dim DocEnviado As Integer = 0
+        Dim nTemp As Integer = 0
 
         Dim sSQL As String = ""
 
         Dim nReg As Integer = 0
         Dim bPodeEnviar As Boolean = True
 
-        Dim sCliente As String, sMorada As String, sLocal As String
+        Dim sMorada As String, sCPostal As String, sLocal As String
         Dim dQuantidade As Decimal = 0.0
 
         Dim sMensagem As String = ""
@@ -217,7 +217,7 @@ Public Class ClsEnvio
         Dim nNPos As Integer = 0
         Dim nTempID As Integer = 0
         Dim nLastID As Integer = 0
-        Dim nXId As Integer = 0
+        Dim nProdutoID As Integer = 0
         Dim sTexto As String = ""
         Dim sTextoLn As String = ""
         Dim nL As Integer = 0
@@ -264,9 +264,9 @@ Public Class ClsEnvio
             Do While mDtrL.Read
                 ' *** VERIFICAR SE UM CODIGO INVALIDO PARA MAIS DE UMA LINHA
                 nTempID = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("IdLinha")))
-                nXId = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("IdProduto")))
+                nProdutoID = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("IdProduto")))
                 sTextoLn = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Descritivo")))
-                If nXId = 0 And sTextoLn.Trim.Length > 0 And nLastID > 0 Then
+                If nProdutoID = 0 And sTextoLn.Trim.Length > 0 And nLastID > 0 Then
                     If nLastID > 0 Then sTexto = sTexto & IIf(Len(sTexto) > 0, vbCrLf, "") & sTextoLn
                 Else
                     ' *** ADICIONAR LINHA ************************
@@ -277,7 +277,7 @@ Public Class ClsEnvio
                         vxTempID(nNPos) = nLastID
                         vxTempTxt(nNPos) = sTexto
                     End If
-                    If nXId > 0 Then
+                    If nProdutoID > 0 Then
                         nLastID = nTempID
                         sTexto = sTextoLn
                     Else
@@ -339,8 +339,8 @@ Public Class ClsEnvio
                 nReg = nReg + 1
 
                 If nReg = 1 Then
-                    DocEnviado = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("Enviado")))
-                    m_Repeticao = (DocEnviado <> -1)
+                    nTemp = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("Enviado")))
+                    m_Repeticao = (nTemp <> -1)
                     m_NumEnvios = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("Reenviado")))
 
                     XmlStringBuild.Append("<doc:envioDocumentoTransporteRequestElem>")
@@ -388,12 +388,12 @@ Public Class ClsEnvio
                     '              <MovementStatus>N</MovementStatus>
                     ' ** Antes enviado sempre "A" (Modelo 1). Agora no MODELO 2, se documento emitido = "N", se em elaboração = "A"
                     '    Notas: O valor a atribuir ao campo “TaxPayable” só pode ser nulo no caso de o documento estar ainda por facturar “MovementStatus”= A.
-                    DocEnviado = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("Facturado")))
-                    If DocEnviado = 0 Then
+                    nTemp = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("Facturado")))
+                    If nTemp = 0 Then
                         bPodeEnviar = False
                         sMensagem = "Documento em aberto!"
                     Else
-                        If DocEnviado = 1 Then
+                        If nTemp = 1 Then
                             sTemp = "N"
                         Else
                             sTemp = "A"
@@ -405,9 +405,9 @@ Public Class ClsEnvio
                         XmlStringBuild.Append("<MovementDate>" & sTemp & "</MovementDate>")
 
                         '              <MovementType>GT</MovementType>
-                        DocEnviado = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("SAFTTipoDoc")))
+                        nTemp = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("SAFTTipoDoc")))
 
-                        Select Case DocEnviado
+                        Select Case nTemp
                             Case 12 : sTemp = "GR"
                             Case 13 : sTemp = "GT"
                             Case 20 : sTemp = "GC"
@@ -438,15 +438,15 @@ Public Class ClsEnvio
                         End If
 
                         ' *** CLIENTE
-                        sCliente = CVStringXML(Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente"))))
-                        sMorada = CVStringXML(Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente"))))
-                        sLocal = CVStringXML(sMorada.Substring(8).Trim())
-                        sMorada = sMorada.Substring(0, 8).Trim()
+                        sMorada = CVStringXML(Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente"))))
+                        sCPostal = CVStringXML(Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente"))))
+                        sLocal = CVStringXML(sCPostal.Substring(8).Trim())
+                        sCPostal = sCPostal.Substring(0, 8).Trim()
 
                         XmlStringBuild.Append("<CustomerAddress>")
-                        XmlStringBuild.Append("<Addressdetail>" & sCliente & "</Addressdetail>")
+                        XmlStringBuild.Append("<Addressdetail>" & sMorada & "</Addressdetail>")
                         XmlStringBuild.Append("<City>" & sLocal & "</City>")
-                        XmlStringBuild.Append("<PostalCode>" & sMorada & "</PostalCode>")
+                        XmlStringBuild.Append("<PostalCode>" & sCPostal & "</PostalCode>")
                         XmlStringBuild.Append("<Country>PT</Country>")
                         XmlStringBuild.Append("</CustomerAddress>")
 
@@ -459,74 +459,74 @@ Public Class ClsEnvio
                         ' *** **** <AddressTo>
                         If sTipoDoc <> "GD" Then
                             sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalDescarga")))
-                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraDescarga")))
-                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalDescarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraDescarga")))
+                            sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalDescarga")))
                             sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeDescarga")))
-                            If sCliente.Trim.Length = 0 Then
-                                sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente")))
-                                sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente")))
-                                sLocal = sMorada.Substring(8).Trim()
-                                sMorada = sMorada.Substring(0, 8).Trim()
+                            If sMorada.Trim.Length = 0 Then
+                                sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente")))
+                                sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente")))
+                                sLocal = sCPostal.Substring(8).Trim()
+                                sCPostal = sCPostal.Substring(0, 8).Trim()
                             End If
                         Else
                             sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalDescarga")))
-                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraDescarga")))
-                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalDescarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraDescarga")))
+                            sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalDescarga")))
                             sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeDescarga")))
-                            If sCliente.Length = 0 Then
-                                DocEnviado = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("ArmazemID")))
-                                If DocEnviado > 0 Then
-                                    sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraArmazem")))
-                                    sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalArmazem")))
+                            If sMorada.Length = 0 Then
+                                nTemp = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("ArmazemID")))
+                                If nTemp > 0 Then
+                                    sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraArmazem")))
+                                    sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalArmazem")))
                                 Else
-                                    sCliente = sEmpresaMorada
-                                    sMorada = sEmpresaCpostal & " " & sEmpresaLocal
+                                    sMorada = sEmpresaMorada
+                                    sCPostal = sEmpresaCpostal & " " & sEmpresaLocal
                                 End If
-                                sLocal = sMorada.Substring(8).Trim()
-                                sMorada = sMorada.Substring(0, 8).Trim()
+                                sLocal = sCPostal.Substring(8).Trim()
+                                sCPostal = sCPostal.Substring(0, 8).Trim()
                             End If
                         End If
                         XmlStringBuild.Append("<AddressTo>")
-                        XmlStringBuild.Append("<Addressdetail>" & CVStringXML(sCliente) & "</Addressdetail>")
+                        XmlStringBuild.Append("<Addressdetail>" & CVStringXML(sMorada) & "</Addressdetail>")
                         XmlStringBuild.Append("<City>" & CVStringXML(sLocal) & "</City>")
-                        XmlStringBuild.Append("<PostalCode>" & sMorada & "</PostalCode>")
+                        XmlStringBuild.Append("<PostalCode>" & sCPostal & "</PostalCode>")
                         XmlStringBuild.Append("<Country>PT</Country>")
                         XmlStringBuild.Append("</AddressTo>")
 
                         ' *** <AddressFrom> caso seja diferente de Address To
                         If sTipoDoc <> "GD" Then
                             sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Localcarga")))
-                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Moracarga")))
-                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Moracarga")))
+                            sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCarga")))
                             sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeCarga")))
-                            If sCliente.Length = 0 Then
-                                DocEnviado = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("ArmazemID")))
-                                If DocEnviado > 0 Then
-                                    sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraArmazem")))
-                                    sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalArmazem")))
+                            If sMorada.Length = 0 Then
+                                nTemp = Trim("" & mDtrL.GetValue(mDtrL.GetOrdinal("ArmazemID")))
+                                If nTemp > 0 Then
+                                    sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraArmazem")))
+                                    sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalArmazem")))
                                 Else
-                                    sCliente = sEmpresaMorada
-                                    sMorada = sEmpresaCpostal & " " & sEmpresaLocal
+                                    sMorada = sEmpresaMorada
+                                    sCPostal = sEmpresaCpostal & " " & sEmpresaLocal
                                 End If
-                                sLocal = sMorada.Substring(8).Trim()
-                                sMorada = sMorada.Substring(0, 8).Trim()
+                                sLocal = sCPostal.Substring(8).Trim()
+                                sCPostal = sCPostal.Substring(0, 8).Trim()
                             End If
                         Else
                             sTemp = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("Localcarga")))
-                            sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraCarga")))
-                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCarga")))
+                            sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoraCarga")))
+                            sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCarga")))
                             sLocal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("LocalidadeCarga")))
-                            If sCliente.Trim.Length = 0 Then
-                                sCliente = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente")))
-                                sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente")))
-                                sLocal = sMorada.Substring(8).Trim()
-                                sMorada = sMorada.Substring(0, 8).Trim()
+                            If sMorada.Trim.Length = 0 Then
+                                sMorada = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("MoradaCliente")))
+                                sCPostal = Trim("" & mDtrL.GetString(mDtrL.GetOrdinal("CPostalCliente")))
+                                sLocal = sCPostal.Substring(8).Trim()
+                                sCPostal = sCPostal.Substring(0, 8).Trim()
                             End If
                         End If
                         XmlStringBuild.Append("<AddressFrom>")
-                        XmlStringBuild.Append("<Addressdetail>" & CVStringXML(sCliente) & "</Addressdetail>")
+                        XmlStringBuild.Append("<Addressdetail>" & CVStringXML(sMorada) & "</Addressdetail>")
                         XmlStringBuild.Append("<City>" & CVStringXML(sLocal) & "</City>")
-                        XmlStringBuild.Append("<PostalCode>" & sMorada & "</PostalCode>")
+                        XmlStringBuild.Append("<PostalCode>" & sCPostal & "</PostalCode>")
                         XmlStringBuild.Append("<Country>PT</Country>")
                         XmlStringBuild.Append("</AddressFrom>")
 
@@ -628,7 +628,7 @@ Public Class ClsEnvio
         Catch ex As Exception
             If mDtrL IsNot Nothing Then mDtrL.Close()
             m_ErroGrave = True
-            m_ErroPos = -104
+            m_ErroNumero = -104
             m_MensagemErro = "CONSTRUÇÃO DA MENSAGEM A ENVIAR:" & ex.Message
         End Try
 
@@ -816,11 +816,11 @@ Public Class ClsEnvio
         Catch ex As XmlException
             m_MensagemErro = "XML RESPOSTA: " & ex.Message & vbCrLf & m_XMLResp
             m_ErroGrave = True
-            m_ErroPos = -121
+            m_ErroNumero = -121
         Catch ex As Exception
             m_MensagemErro = "LER RESPOSTA: " & ex.Message & vbCrLf & m_XMLResp
             m_ErroGrave = True
-            m_ErroPos = -121
+            m_ErroNumero = -121
         Finally
             xmlreader.Close()
         End Try
@@ -830,7 +830,7 @@ Public Class ClsEnvio
     Public Function EnviarDados() As Boolean
         Dim lcXML As String = ""
 
-        Dim sSQL As String = "", nPos As Integer = 0
+        Dim sSQL As String = "", nResposta As Integer = 0
 
         Dim lcRes As String = ""
 
@@ -846,7 +846,7 @@ Public Class ClsEnvio
         m_NumEnvios = -1
         m_ReturnCode = ""
 
-        m_ErroPos = -106
+        m_ErroNumero = -106
 
         Try
             m_Conn = New SqlConnection(m_ConnectString)
@@ -856,13 +856,13 @@ Public Class ClsEnvio
             ' *************************************************************************************************
             ' Verifica se já existe.
             ' *************************************************************************************************
-            nPos = -900
+            nResposta = -900
 
             m_MensagemErro = "Aguardar Envio"
             sSQL = "UPDATE DocumentoEnvio " &
-                    " SET Envio = " & IIf(nPos = 0, "1", "Envio") &
+                    " SET Envio = " & IIf(nResposta = 0, "1", "Envio") &
                         ", Reenvio = Reenvio + 1" &
-                        ", Resposta = " & nPos.ToString &
+                        ", Resposta = " & nResposta.ToString &
                         ", MsgResposta = @MsgResposta" &
                         ", ControloUser = @ControloUser" &
                         ", ControloData = CONVERT(NVARCHAR(10), getdate(), 120) " &
@@ -879,9 +879,9 @@ Public Class ClsEnvio
                 sSQL = "INSERT INTO DocumentoEnvio ( IdDocumento, Envio, ReEnvio, Resposta, " &
                         " MsgResposta,  ControloUser, Registo, Controlodata, DtHrEnvio) " &
                         "VALUES ( " & m_DocID.ToString & ", " &
-                                    IIf(nPos = 0, "1", "0") &
+                                    IIf(nResposta = 0, "1", "0") &
                                     ", 0 " &
-                                    ", " & nPos.ToString &
+                                    ", " & nResposta.ToString &
                                     ", @MsgResposta" & ", @ControloUser" & ", CONVERT(NVARCHAR(10), getdate(), 120), CONVERT(NVARCHAR(10), getdate(), 120) " &
                                     ", CONVERT(NVARCHAR(5), Getdate(), 108) " &
                                     " )"
@@ -896,7 +896,7 @@ Public Class ClsEnvio
             ' *************************************************************************************************
             sSQL = "INSERT INTO DocumentoEnvioE ( IdDocumento, Resposta, " &
                     " MsgResposta,  ControloUser, ControloDtHr) " &
-                    "VALUES ( " & m_DocID.ToString & ", " & nPos.ToString &
+                    "VALUES ( " & m_DocID.ToString & ", " & nResposta.ToString &
                                 ", @MsgResposta" & ", @ControloUser" & ", CONVERT(NVARCHAR(19), Getdate(), 120)  )"
 
             mCmd.CommandText = sSQL
@@ -957,7 +957,7 @@ Public Class ClsEnvio
 
                     Catch ex As Exception
                         If Not m_ErroGrave Then
-                            m_ErroPos = -105
+                            m_ErroNumero = -105
                             m_MensagemErro = "FALHA AO LER A RESPOSTA (" & nPasso.ToString & "): " & ex.Message
                             m_ErroGrave = True
                         End If
@@ -966,18 +966,18 @@ Public Class ClsEnvio
                 End If
             End If
 
-            If m_ErroGrave Or m_ErroNoDocumento Then m_ReturnCode = m_ErroPos.ToString
+            If m_ErroGrave Or m_ErroNoDocumento Then m_ReturnCode = m_ErroNumero.ToString
 
-            nPos = Val(m_ReturnCode)
+            nResposta = Val(m_ReturnCode)
 
             If m_UsoParaTeste Then m_MensagemErro = "TESTE DE ENVIO:" & m_MensagemErro
             ' *************************************************************************************************
             ' Verifica se já existe.
             ' *************************************************************************************************
             sSQL = "UPDATE DocumentoEnvio " &
-                    " SET Envio = " & IIf(nPos = 0, "1", "Envio") &
+                    " SET Envio = " & IIf(nResposta = 0, "1", "Envio") &
                         ", Reenvio = Reenvio + 1" &
-                        ", Resposta = " & nPos.ToString &
+                        ", Resposta = " & nResposta.ToString &
                         ", MsgResposta = @MsgResposta"
 
             If Me.m_CodigoAT.Length > 0 Then
@@ -1000,9 +1000,9 @@ Public Class ClsEnvio
                 sSQL = "INSERT INTO DocumentoEnvio ( IdDocumento, Envio, ReEnvio, Resposta, " &
                         " MsgResposta, AtDocCodeID,  ControloUser, Registo, Controlodata, DtHrEnvio) " &
                         "VALUES ( " & m_DocID.ToString & ", " &
-                                    IIf(nPos = 0, "1", "0") &
+                                    IIf(nResposta = 0, "1", "0") &
                                     ", 0 " &
-                                    ", " & nPos.ToString &
+                                    ", " & nResposta.ToString &
                                     ", @MsgResposta" & ", @AtDocCodeID" & ", @ControloUser" & ", CONVERT(NVARCHAR(10), getdate(), 120), CONVERT(NVARCHAR(10), getdate(), 120) " &
                                     ", CONVERT(NVARCHAR(5), Getdate(), 108) " &
                                     " )"
@@ -1017,7 +1017,7 @@ Public Class ClsEnvio
             ' *************************************************************************************************
             sSQL = "INSERT INTO DocumentoEnvioE ( IdDocumento, Resposta, " &
                     " MsgResposta, AtDocCodeID,  ControloUser, ControloDtHr) " &
-                    "VALUES ( " & m_DocID.ToString & ", " & nPos.ToString &
+                    "VALUES ( " & m_DocID.ToString & ", " & nResposta.ToString &
                                 ", @MsgResposta" & ", @AtDocCodeID" & ", @ControloUser" & ", CONVERT(NVARCHAR(19), Getdate(), 120)  )"
 
             mCmd.CommandText = sSQL
