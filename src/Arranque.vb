@@ -78,27 +78,27 @@ Module Arranque
     End Sub
 
     Sub ProcessarEnvio(sConnectionString As String, sNIFEmp As String, TipoOperacao As Integer, DocID As Integer, sUserWS As String, sUserWSPwd As String, sUserApp As String, bUseTest As Boolean)
-        Dim X As New ClsEnvio(sConnectionString, sNIFEmp, TipoOperacao, DocID, sUserWS, sUserWSPwd, sUserApp, bUseTest)
+        Dim Envio As New ClsEnvio(sConnectionString, sNIFEmp, TipoOperacao, DocID, sUserWS, sUserWSPwd, sUserApp, bUseTest)
 
         ' Leftover request and response files are removed before sending. Delete errors are
         ' ignored on purpose.
         Try
-            System.IO.File.Delete(X.FileEnvio)
+            System.IO.File.Delete(Envio.FileEnvio)
         Catch ex As Exception
 
         End Try
 
         Try
-            System.IO.File.Delete(X.FileResposta)
+            System.IO.File.Delete(Envio.FileResposta)
         Catch ex As Exception
 
         End Try
 
-        If Not X.EnviarDados Then
+        If Not Envio.EnviarDados Then
 
             ' The dialog appears only for the TECSS user with error -101 or -102, and only while
             ' the files are still on disk.
-            If sUserApp = "TECSS" AndAlso (X.ErroNumero = -101 Or X.ErroNumero = -102) Then
+            If sUserApp = "TECSS" AndAlso (Envio.ErroNumero = -101 Or Envio.ErroNumero = -102) Then
                 Dim frm As New frmMsg(DocID.ToString)
                 frm.ShowDialog()
             End If
@@ -107,12 +107,12 @@ Module Arranque
             ' The ACSS user keeps the files after a successful send.
             If sUserApp <> "ACSS" Then
                 Try
-                    System.IO.File.Delete(X.FileEnvio)
+                    System.IO.File.Delete(Envio.FileEnvio)
                 Catch ex As Exception
 
                 End Try
                 Try
-                    System.IO.File.Delete(X.FileResposta)
+                    System.IO.File.Delete(Envio.FileResposta)
                 Catch ex As Exception
 
                 End Try
