@@ -160,14 +160,14 @@ Public Class ClsRead
 
                     Linha = ftext.Substring(0, 2)
 
-                    Dim iCodSeg As String = Mid(ftext, 4, 10)
+                    Dim sCodSeg As String = Mid(ftext, 4, 10)
                     Conteudo = Mid(ftext, 15)
 
                     cFile.DoEncrypta(Conteudo, m_Code)
 
                     ' The first mismatch stops reading and returns False. Fields set from earlier
                     ' lines are kept. Setting Sempre accepts every line.
-                    If iCodSeg = cFile.CodigoSeguranca Or m_Sempre Then
+                    If sCodSeg = cFile.CodigoSeguranca Or m_Sempre Then
 
                         ' Unknown codes are ignored.
                         Select Case Linha
